@@ -79,7 +79,7 @@ Partial Public Class FormMain
             Dim logDir As String = Path.Combine(My.Application.Info.DirectoryPath, "Logs")
 
             ' Log-Datei-Maintenance: Alte Log-Einträge löschen
-            Dim currentLogFile As String = Path.Combine(logDir, "Log.txt")
+            Dim currentLogFile As String = Path.Combine(logDir, "log.txt")
             ' Runs before MyLogger exists, so the MyLogger?. calls inside CleanOldLogEntries write
             ' nothing.
             If File.Exists(currentLogFile) Then
@@ -220,6 +220,18 @@ Partial Public Class FormMain
     End Sub
 
     ''' <summary>
+    ''' Gibt beim Schließen des Formulars die PC-DMIS-Objekte frei.
+    '''</summary>
+    Private Sub FormMain_Closing(sender As Object, e As FormClosingEventArgs)
+        Try
+            ModPcdFunctions.PcdRelease()
+            MyLogger.Info("========== Application closed ==========", "FormMain_Closing")
+        Catch ex As Exception
+            MyLogger.Error($"Error closing form: {ex.Message}", ex.StackTrace, "FormMain_Closing")
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Stellt die Verbindung zu PC-DMIS her und registriert die Anwendungsereignisse.
     ''' </summary>
     Private Async Sub MyPcdConnect()
@@ -279,10 +291,11 @@ Partial Public Class FormMain
 
                 ToolStrip1.Refresh()
 
-                ' This path does not assign PcdAppEvents. Open and close events stay unhooked, and
-                ' the timers run with flags that only those handlers set.
+                ' As in MyPcdConnect, PcdAppEvents is assigned so open and close events set the
+                ' flags the timers poll.
                 PcdApp = GetObject("", "PCDLRN.Application")
                 PcdApp.WaitUntilReady(60)
+                PcdAppEvents = PcdApp.ApplicationEvents
 
             End If
 

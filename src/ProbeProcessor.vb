@@ -151,7 +151,7 @@ Public Class ProbeProcessor
                 .Probe_ID = probeId,
                 .Tip_ID = tipId,
                 .Tip_Diameter = GetTipDiameter(cmd),
-                .Tip_Number = ExtractComponentAsInteger(tipComponents, 0),
+                .Tip_Number = ExtractComponentAsInteger(tipComponents, If(isFixedProbe, 1, 0)),
                 .A = ExtractComponentAsDouble(tipComponents, 1, isFixedProbe),
                 .B = ExtractComponentAsDouble(tipComponents, 2, isFixedProbe),
                 .C = ExtractComponentAsDouble(tipComponents, 3, isFixedProbe)
