@@ -65,7 +65,6 @@ Namespace PCDLRN
 
   Public Class Commands
     Friend ReadOnly List As New List(Of Command)
-    Private _insertionPoint As Integer
 
     Public ReadOnly Property Count As Integer
       Get
@@ -78,9 +77,9 @@ Namespace PCDLRN
       Return List(index - 1)
     End Function
 
+    ''' <summary>Nothing here inserts commands, so only whether the command is in the routine is told.</summary>
     Public Function InsertionPointAfter(cmd As Command) As Boolean
-      _insertionPoint = List.IndexOf(cmd) + 1
-      Return _insertionPoint > 0
+      Return List.Contains(cmd)
     End Function
   End Class
 

@@ -1,6 +1,5 @@
 Imports System.Reflection
 
-
 ''' <summary>
 ''' Starts the PC-DMIS stand-in as a running process named PCDLRN, as the README's start command
 ''' does: a copy of the mono runtime under that name runs PCDLRN.exe.
