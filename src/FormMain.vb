@@ -29,6 +29,11 @@ Partial Public Class FormMain
 
     Private bPartOpened As Boolean = False
 
+    ''' <summary>
+    ''' Bold column header font of both tip grids, made once so each formatting reuses it.
+    ''' </summary>
+    Private ReadOnly _gridHeaderFont As Font
+
 
     ''' <summary>
     ''' Sammlung aller PC-DMIS Probe Objekte
@@ -65,6 +70,7 @@ Partial Public Class FormMain
 
     Public Sub New()
         InitializeComponent()
+        _gridHeaderFont = New Font(Font, FontStyle.Bold)
         AddHandler FormClosing, AddressOf FormMain_Closing
     End Sub
 
@@ -423,6 +429,9 @@ Partial Public Class FormMain
             ToolStripProgressBar1.Value = 0
             ToolStripProgressBar1.Maximum = PcdCmds.Count
 
+            ' Each read starts with no probe loaded.
+            MyLastReadProbe = Nothing
+
             ' PC-DMIS command collections are 1-based. The progress bar Maximum equals Count, so
             ' Value = i never exceeds it.
             For i = 1 To PcdCmds.Count
@@ -434,8 +443,8 @@ Partial Public Class FormMain
                 ' Probeninformationen extrahieren
                 If PcdCmd.IsLoadProbe Then
                     ' Active-tip commands are credited to the most recent load-probe command above
-                    ' them. The field is not reset between reads, so a tip before any load-probe
-                    ' command takes the last probe of the previous read.
+                    ' them. The field is reset before the loop, so a tip before any load-probe
+                    ' command has no probe and is left out.
                     MyLastReadProbe = PcdCmd.LoadProbeCommand.FileName
                     If Not pcdprobeLst.Contains(MyLastReadProbe) Then
                         pcdprobeLst.Add(MyLastReadProbe)
@@ -571,16 +580,17 @@ Partial Public Class FormMain
             cmd.ActiveTipCommand.GetShankVector(vi, vj, vk)
 
             ' Diameter comes from the routine's tip definition when it exists, otherwise radius *
-            ' 2 from the command. Missing index parts give 0. A non-numeric part makes CInt or
-            ' CDbl throw, and the tip is then skipped.
+            ' 2 from the command. Missing index parts give 0. Angles are read with a decimal point
+            ' whatever the regional settings. A non-numeric part makes CInt or Double.Parse throw,
+            ' and the tip is then skipped.
             Dim newProbeTip As New ClassProbe With {
             .Probe_ID = probeId,
             .Tip_ID = tipId,
             .Tip_Diameter = If(PcdTip IsNot Nothing, PcdTip.diam, cmd.ActiveTipCommand.Radius * 2),
             .Tip_Number = If(tipParts.Length > 1, CInt(tipParts(1)), 0),
-            .A = If(isFixedProbe, 0, If(tipParts.Length > 2, CDbl(tipParts(2)), 0)),
-            .B = If(isFixedProbe, 0, If(tipParts.Length > 3, CDbl(tipParts(3)), 0)),
-            .C = If(isFixedProbe, 0, If(tipParts.Length > 4, CDbl(tipParts(4)), 0))
+            .A = If(isFixedProbe, 0, If(tipParts.Length > 2, Double.Parse(tipParts(2), Globalization.CultureInfo.InvariantCulture), 0)),
+            .B = If(isFixedProbe, 0, If(tipParts.Length > 3, Double.Parse(tipParts(3), Globalization.CultureInfo.InvariantCulture), 0)),
+            .C = If(isFixedProbe, 0, If(tipParts.Length > 4, Double.Parse(tipParts(4), Globalization.CultureInfo.InvariantCulture), 0))
         }
 
             MyLogger.Debug($"Tip data extracted: {probeId}/{tipId} (Diameter: {newProbeTip.Tip_Diameter})",
@@ -652,7 +662,7 @@ Partial Public Class FormMain
                 ' The Count > 0 test only covers column 0. Column 1 must also exist, or the catch
                 ' below shows an error.
                 sender.Columns(1).AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
-                sender.ColumnHeadersDefaultCellStyle.Font = New Font(Font, FontStyle.Bold)
+                sender.ColumnHeadersDefaultCellStyle.Font = _gridHeaderFont
                 ' Alignment is set by index for the first n columns, where n is the number of
                 ' displayed columns.
                 For i As Integer = 0 To sender.Columns.GetColumnCount(DataGridViewElementStates.Displayed) - 1
@@ -1517,17 +1527,18 @@ Partial Public Class FormMain
             ToolStripStatusLabel1.Text = "Export missing EB tips in JSON-File..."
             ToolStrip1.Refresh()
 
+            ' The missing tips and the file are taken now, so a read or import that clears
+            ' MissingProbes while the task runs does not change what is written.
+            Dim tipsToExport As New CollectionProbes(MissingProbes)
+            Dim tmpBatchFile As String = MyTargetFolder & "MissingTips.json"
+
             ' Execute export in an async task
             Task.Run(Sub()
                          ' Runs on a thread-pool thread. The click handler returns before the
                          ' export finishes and never waits for it.
                          Try
-                             ' MissingProbes and MyTargetFolder are read when the task runs, not
-                             ' when the button was clicked.
-                             Dim tmpBatchFile As String = MyTargetFolder & "MissingTips.json"
-
                              ' Export über ProbeFilesHandler
-                             If _filesHandler.ProbeExportToJson(MissingProbes, tmpBatchFile) Then
+                             If _filesHandler.ProbeExportToJson(tipsToExport, tmpBatchFile) Then
                                  MyLogger.Info($"Missing EB tips export successful: {tmpBatchFile}", "TsBtnEBJsonExport_Click")
 
                                  ' Update UI when done

@@ -63,9 +63,11 @@ Module ModPcdFunctions
         Return False
       End If
 
-      ' An existing PcdApp is reused without contacting PCDLRN again.
+      ' An existing PcdApp is reused while PCDLRN still answers it.
       If PcdApp IsNot Nothing Then
         Try
+          ' A call on an instance that PCDLRN has already released fails, and a new one is requested.
+          Dim visible As Boolean = PcdApp.Visible
           Return True
         Catch
           ' Ignorieren, falls die Instanz bereits freigegeben wurde
@@ -162,6 +164,7 @@ Module ModPcdFunctions
 
          If PcdApp IsNot Nothing Then
            Try
+             Dim visible As Boolean = PcdApp.Visible
              Return True
            Catch
              ' Ignorieren, falls die Instanz bereits freigegeben wurde

@@ -109,8 +109,11 @@ Public Class PrintingManager
             selectionForm.Controls.Add(btnCancel)
             _logger.Debug("All controls added to print selection form", "ShowPrintSelectionDialog")
 
-            ' Show dialog and determine selection
-            If selectionForm.ShowDialog() = DialogResult.OK Then
+            ' Show dialog and determine selection. A form shown modally is not disposed on close; the
+            ' radio buttons keep their state once it is.
+            Dim selectionResult As DialogResult = selectionForm.ShowDialog()
+            selectionForm.Dispose()
+            If selectionResult = DialogResult.OK Then
                 ' Missing Probes starts checked, and radio buttons in one container exclude each
                 ' other, so OK always matches one branch here.
                 If radioMissingProbes.Checked Then
@@ -150,7 +153,7 @@ Public Class PrintingManager
                 .Document = doc,
                 .AllowPrintToFile = True,
                 .AllowSelection = False,
-                .AllowSomePages = True,
+                .AllowSomePages = False,
                 .AllowCurrentPage = False,
                 .ShowHelp = True,
                 .ShowNetwork = True
@@ -203,7 +206,7 @@ Public Class PrintingManager
             End If
 
             ' One set of fonts is captured by the page handler and shared by every page of every
-            ' render pass.
+            ' render pass; they are disposed when the preview closes.
             Dim headerFont As New Font("Arial", 12, FontStyle.Bold)
             Dim dataFont As New Font("Arial", 10)
             Dim titleFont As New Font("Arial", 14, FontStyle.Bold)
@@ -222,6 +225,10 @@ Public Class PrintingManager
             ' Modal: rendering and any print started from the preview finish before this method
             ' returns.
             previewDialog.ShowDialog()
+            previewDialog.Dispose()
+            headerFont.Dispose()
+            dataFont.Dispose()
+            titleFont.Dispose()
             _logger.Info("Print preview dialog closed", "PrintProbeCollection")
 
         Catch ex As OutOfMemoryException
@@ -326,9 +333,9 @@ Public Class PrintingManager
                     Continue For
                 End If
 
-                ' The same 60-unit line as the footer is used as the bottom limit. The row that
+                ' A row must end above the footer's line, 60 units above the bottom. The row that
                 ' does not fit is left at _nextRowIndex and drawn first on the next page.
-                If yPos > e.PageBounds.Height - 60 Then
+                If yPos + lineSpacing > e.PageBounds.Height - 60 Then
                     e.HasMorePages = True
                     _logger.Debug($"Additional print page required ({rowCount} rows on this page)", "PrintPageContent")
                     Exit For

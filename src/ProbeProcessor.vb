@@ -388,9 +388,9 @@ Public Class ProbeProcessor
             If isFixedProbe OrElse components Is Nothing OrElse index >= components.Length Then
                 Return 0
             End If
-            ' CDbl reads the text with the current culture, so a decimal separator in an angle
-            ' depends on the regional settings.
-            Return CDbl(components(index))
+            ' Tip IDs write angles with a decimal point, so they are read with the invariant
+            ' culture whatever the regional settings.
+            Return Double.Parse(components(index), Globalization.CultureInfo.InvariantCulture)
         Catch
             Return 0
         End Try

@@ -36,7 +36,7 @@ Public Class JobTests
     Assert.That(Main.Bounds, [Is].EqualTo(New Rectangle(30, 40, 900, 700)))
   End Sub
 
-  <Test>
+  <Test, SetCulture("de-DE")>
   Public Sub PcDmisButton_ListsTheRoutinesProbes_AndItsTipsSorted()
     Start()
     Main.TsBtnPcd.PerformClick()
@@ -48,6 +48,11 @@ Public Class JobTests
     Assert.That(rows(1).ToString(), [Is].EqualTo("FIXED_STAR_3X10; TIP2;2; 0, 0, 0; 3;"))
     Assert.That(rows(4).ToString(), [Is].EqualTo("PH10M_TP20_2X20; T1A90B-90;1; 90, -90, 0; 2;"))
     Assert.That(Main.Text, [Is].EqualTo(BaseTitle() & " --- Housing_OP10"))
+    ' Read again: a tip ahead of every load-probe command belongs to no probe, and an angle's
+    ' decimal point holds in a culture with decimal commas.
+    File.WriteAllLines(Routine, {"TIP/T1A0B0, SHANKIJK=0, 0, 1, RADIUS=1", "LOADPROBE/P2", "TIP/T1A22.5B-90, SHANKIJK=1, 0, 0, RADIUS=1"})
+    Main.TsBtnPcd.PerformClick()
+    Assert.That(Tips(Main.DataGvPcdTips).Select(Function(t) t.ToString()), [Is].EqualTo({"P2; T1A22.5B-90;1; 22,5, -90, 0; 2;"}))
   End Sub
 
   <Test>
@@ -105,11 +110,12 @@ Public Class JobTests
   End Sub
 
   <Test>
-  Public Sub Print_DrawsEveryRowOverSeveralPages_AndEachRenderingStartsAtTheFirstRow()
+  Public Sub Print_DrawsEveryRowOverSeveralPagesAboveTheFooter_AndEachRenderingStartsAtTheFirstRow()
     File.WriteAllLines(Routine, {"LOADPROBE/P1"}.Concat(Enumerable.Range(0, 60).Select(Function(a) $"TIP/T1A{a}B0, SHANKIJK=0, 0, 1, RADIUS=1")))
     Start()
     Main.TsBtnPcd.PerformClick()
     Dim pages As New List(Of Integer)
+    Dim footerInk As Integer = 0
     OnDialog = Sub(dialog)
                  Dim preview As PrintPreviewDialog = TryCast(dialog, PrintPreviewDialog)
                  If preview IsNot Nothing Then
@@ -118,6 +124,10 @@ Public Class JobTests
                      preview.Document.PrintController = controller
                      preview.Document.Print()
                      pages.Add(controller.GetPreviewPageInfo().Length)
+                     ' The footer's line, 60 above the sheet's bottom edge, holds only the total at its left end.
+                     For Each page As Bitmap In controller.GetPreviewPageInfo().Select(Function(p) p.Image)
+                       footerInk += Enumerable.Range(300, page.Width - 300).Sum(Function(x) Enumerable.Range(page.Height - 60, 15).Count(Function(y) page.GetPixel(x, y).GetBrightness() < 0.5))
+                     Next
                    Next
                    preview.Close()
                  ElseIf dialog.Text = "Select Collection to Print" Then
@@ -129,6 +139,7 @@ Public Class JobTests
                End Sub
     Main.TsBtnPrint.PerformClick()
     Assert.That(pages, [Is].EqualTo({2, 2}))
+    Assert.That(footerInk, [Is].EqualTo(0), "a row drawn over the footer")
     Dim drawn As Integer() = Regex.Matches(File.ReadAllText(LogFile), "rendered successfully: (\d+) probes drawn").Cast(Of Match)().
                              Select(Function(m) CInt(m.Groups(1).Value)).Reverse().Take(4).ToArray()
     Assert.That({drawn(0) + drawn(1), drawn(2) + drawn(3)}, [Is].EqualTo({60, 60}))
