@@ -640,34 +640,34 @@ Partial Public Class FormMain
     ''' <summary>
     ''' Formatiert eine DataGridView.
     ''' </summary>
-    ''' <param name="sender">als DataGridView deklariertes Objekt</param>
-    Private Sub FormatDataGridView(ByVal sender As Object)
+    ''' <param name="grid">als DataGridView deklariertes Objekt</param>
+    Private Sub FormatDataGridView(ByVal grid As Object)
         Try
             ' DataSource sollte bereits vor Aufruf dieser Methode gesetzt worden sein
             ' Aber als Fallback setzen wir sie auch hier
-            If sender Is DataGvPcdTips Then
-                ' sender is Object, so these member calls are late-bound and resolved at run time.
+            If grid Is DataGvPcdTips Then
+                ' grid is Object, so these member calls are late-bound and resolved at run time.
                 ' The method binds the grid itself, so callers need not set DataSource first.
-                sender.DataSource = PcdProbesCollection
+                grid.DataSource = PcdProbesCollection
                 MyLogger.Debug($"DataGvPcdTips formatted: {PcdProbesCollection.Count} rows", "FormatDataGridView")
-            ElseIf sender Is DataGvEbTips Then
-                sender.DataSource = EbProbesCollection
+            ElseIf grid Is DataGvEbTips Then
+                grid.DataSource = EbProbesCollection
                 MyLogger.Debug($"DataGvEbTips formatted: {EbProbesCollection.Count} rows", "FormatDataGridView")
             End If
 
             ' Spaltenanpassung
-            If sender.Columns.Count > 0 Then
+            If grid.Columns.Count > 0 Then
                 ' Ausrichtung der Spaltenbeschriftung und deren Inhalt
-                sender.Columns(0).AutoSizeMode = DataGridViewAutoSizeColumnMode.AllCells
+                grid.Columns(0).AutoSizeMode = DataGridViewAutoSizeColumnMode.AllCells
                 ' The Count > 0 test only covers column 0. Column 1 must also exist, or the catch
                 ' below shows an error.
-                sender.Columns(1).AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
-                sender.ColumnHeadersDefaultCellStyle.Font = _gridHeaderFont
+                grid.Columns(1).AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
+                grid.ColumnHeadersDefaultCellStyle.Font = _gridHeaderFont
                 ' Alignment is set by index for the first n columns, where n is the number of
                 ' displayed columns.
-                For i As Integer = 0 To sender.Columns.GetColumnCount(DataGridViewElementStates.Displayed) - 1
-                    sender.Columns(i).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter
-                    sender.ColumnHeadersDefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter
+                For i As Integer = 0 To grid.Columns.GetColumnCount(DataGridViewElementStates.Displayed) - 1
+                    grid.Columns(i).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter
+                    grid.ColumnHeadersDefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter
                 Next i
             End If
 
@@ -1530,7 +1530,7 @@ Partial Public Class FormMain
             ' The missing tips and the file are taken now, so a read or import that clears
             ' MissingProbes while the task runs does not change what is written.
             Dim tipsToExport As New CollectionProbes(MissingProbes)
-            Dim tmpBatchFile As String = MyTargetFolder & "MissingTips.json"
+            Dim tmpJsonFile As String = MyTargetFolder & "MissingTips.json"
 
             ' Execute export in an async task
             Task.Run(Sub()
@@ -1538,8 +1538,8 @@ Partial Public Class FormMain
                          ' export finishes and never waits for it.
                          Try
                              ' Export über ProbeFilesHandler
-                             If _filesHandler.ProbeExportToJson(tipsToExport, tmpBatchFile) Then
-                                 MyLogger.Info($"Missing EB tips export successful: {tmpBatchFile}", "TsBtnEBJsonExport_Click")
+                             If _filesHandler.ProbeExportToJson(tipsToExport, tmpJsonFile) Then
+                                 MyLogger.Info($"Missing EB tips export successful: {tmpJsonFile}", "TsBtnEBJsonExport_Click")
 
                                  ' Update UI when done
                                  Me.Invoke(Sub()

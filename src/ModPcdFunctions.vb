@@ -18,19 +18,19 @@ Module ModPcdFunctions
   ''' <summary>
   ''' Returns True if at least one process with this name is running.
   ''' </summary>
-  Public Function ProcessActive(Optional ProzesID As String = "PCDLRN") As Boolean
+  Public Function ProcessActive(Optional processName As String = "PCDLRN") As Boolean
 
     Dim prozesse As Process() = Nothing
 
     Try
       ' Suche nach laufenden Prozessen mit dem angegebenen Namen
-      prozesse = Process.GetProcessesByName(ProzesID)
+      prozesse = Process.GetProcessesByName(processName)
 
       ' Prüfe, ob Prozesse gefunden wurden
       Return prozesse.Length > 0
 
     Catch ex As UnauthorizedAccessException
-      MessageBox.Show($"Zugriff auf Prozess '{ProzesID}' verweigert: {ex.Message}")
+      MessageBox.Show($"Zugriff auf Prozess '{processName}' verweigert: {ex.Message}")
       Return False
     Catch ex As Exception
       MessageBox.Show($"Error during process search: {ex.Message}")
