@@ -1826,7 +1826,7 @@ Partial Public Class FormMain
             Dim totalCount As Integer = pcdCount + ebCount
 
             If totalCount > 0 Then
-                ratio = CDbl(pcdCount) / CDbl(totalCount)
+                ratio = pcdCount / totalCount
             End If
 
             ' Sicherstellen, dass kein Panel zu klein wird (mind. 20% und max. 80%)

@@ -20,7 +20,7 @@ Module ModJSONFunctions
 
       End Using
     Catch ex As Exception
-      MessageBox.Show(ex.Message, My.Application.Info.AssemblyName.ToString & " --- WriteJsonFile", MessageBoxButtons.OK, MessageBoxIcon.Error)
+      MessageBox.Show(ex.Message, My.Application.Info.AssemblyName & " --- WriteJsonFile", MessageBoxButtons.OK, MessageBoxIcon.Error)
     End Try
   End Sub
 

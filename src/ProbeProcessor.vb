@@ -278,7 +278,7 @@ Public Class ProbeProcessor
 
             ' STEP 3: Calculate percentage and log
             Dim percentage As Double = If(pcdProbesCollection.Count > 0,
-                                        Math.Round((missingProbes.Count / CDbl(pcdProbesCollection.Count)) * 100, 2),
+                                        Math.Round(missingProbes.Count / pcdProbesCollection.Count * 100, 2),
                                         0)
 
             ' The percentage is rounded to two places: 3 missing of 8 gives 37.5, and 1 of 3
