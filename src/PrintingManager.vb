@@ -319,7 +319,7 @@ Public Class PrintingManager
             _logger.Debug("Print column headers drawn", "PrintPageContent")
 
             ' Draw line under headers
-            e.Graphics.DrawLine(Pens.Black, xPos, yPos, e.PageBounds.Width - 60, yPos)
+            e.Graphics.DrawLine(Pens.Black, xPos, yPos, e.PageBounds.Width - xPos, yPos)
             yPos += lineSpacing
 
             ' Print probes from collection, continuing where the previous page stopped
